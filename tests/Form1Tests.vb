@@ -117,35 +117,18 @@ Public Class Form1Tests
         Assert.True(form.Button4.Visible)
     End Sub
 
-    <Fact>
-    Public Sub J5_ClearInfobaseCacheDeletesTheRoamingFolder()
+    ''' <summary>Button1 clears the infobase cache (J5), Button2 the configuration cache (J6), Button3 both (J7).</summary>
+    <Theory>
+    <InlineData(1, True, False)>
+    <InlineData(2, False, True)>
+    <InlineData(3, True, True)>
+    Public Sub J5_J6_J7_ClearingACacheDeletesItsFoldersAndTheirButtons(button As Integer, roaming As Boolean, local As Boolean)
         Dim form = Open()
         form.BaseListBox1.SelectedIndex = 0
-        form.Button1.PerformClick()
-        Assert.False(Directory.Exists(Cache("Roaming")))
-        Assert.True(Directory.Exists(Cache("Local")))
+        CType(form.Controls("Button" & button), Button).PerformClick()
+        Assert.Equal({Not roaming, Not local}, {Directory.Exists(Cache("Roaming")), Directory.Exists(Cache("Local"))})
         form.BaseListBox1.SelectedIndex = 0
-        Assert.Equal({False, True, False}, {form.Button1.Enabled, form.Button2.Enabled, form.Button3.Enabled})
-    End Sub
-
-    <Fact>
-    Public Sub J6_ClearConfigurationCacheDeletesTheLocalFolder()
-        Dim form = Open()
-        form.BaseListBox1.SelectedIndex = 0
-        form.Button2.PerformClick()
-        Assert.False(Directory.Exists(Cache("Local")))
-        Assert.True(Directory.Exists(Cache("Roaming")))
-        form.BaseListBox1.SelectedIndex = 0
-        Assert.Equal({True, False, False}, {form.Button1.Enabled, form.Button2.Enabled, form.Button3.Enabled})
-    End Sub
-
-    <Fact>
-    Public Sub J7_ClearWholeCacheDeletesBothFolders()
-        Dim form = Open()
-        form.BaseListBox1.SelectedIndex = 0
-        form.Button3.PerformClick()
-        Assert.False(Directory.Exists(Cache("Roaming")) Or Directory.Exists(Cache("Local")))
-        Assert.False(form.Button1.Enabled Or form.Button2.Enabled Or form.Button3.Enabled)
+        Assert.Equal({Not roaming, Not local, False}, {form.Button1.Enabled, form.Button2.Enabled, form.Button3.Enabled})
         Assert.Empty(messages)
     End Sub
 
