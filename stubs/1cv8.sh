@@ -43,7 +43,6 @@ base=$dir/lan && mkdir -p "$base"
 entry Share 0a1b2c3d-0000-4000-8000-000000000004 "File=\"\\$(win "$base")\";" 1Cv8.1CD
 base=$dir/lanlock && mkdir -p "$base"
 entry ShareLocked 0a1b2c3d-0000-4000-8000-000000000005 "File=\"\\$(win "$base")\";" 1Cv8.1CD 1Cv8.1CL
-base=$dir/bases
 entry Server 0a1b2c3d-0000-4000-8000-000000000006 'Srvr="srv1c";Ref="trade";'
 entry Missing 0a1b2c3d-0000-4000-8000-000000000007 "File=\"$(win "$dir/bases/Missing")\";"
 rm -r "$roaming/1cv8/0a1b2c3d-0000-4000-8000-000000000006"

@@ -62,8 +62,8 @@ Public Class Form1Tests
         Return form.BaseListBox1.Items.Cast(Of String)().ToArray()
     End Function
 
-    Private Function Cache(kind As String) As String
-        Return root & "/" & kind & "/1C/1cv8/" & Id
+    Private Function Cache(kind As String, Optional version As String = "1cv8") As String
+        Return root & "/" & kind & "/1C/" & version & "/" & Id
     End Function
 
     <Fact>
@@ -194,7 +194,7 @@ Public Class Form1Tests
         Dim form = Open()
         form.BaseListBox1.SelectedIndex = 0
         form.Button3.PerformClick()
-        Assert.False(Directory.Exists(root & "/Roaming/1C/1Cv82/" & Id) Or Directory.Exists(root & "/Local/1C/1Cv82/" & Id))
+        Assert.False(Directory.Exists(Cache("Roaming", "1Cv82")) Or Directory.Exists(Cache("Local", "1Cv82")))
         Assert.Empty(messages)
     End Sub
 
