@@ -51,6 +51,7 @@ Public Class Form1
             MsgBox("1С:Предприятие 8 не установлено на данном компьютере")
 
             Application.Exit()
+            Exit Sub
         End If
 
         If NT5 = False Then
@@ -88,9 +89,9 @@ Public Class Form1
         Dim processpath As String
         Dim lines() As String = IO.File.ReadAllLines(v8i_path, System.Text.Encoding.UTF8)
         Dim dbyte As Double = lines.Length
-        ' Capacity assumes one entry per 11 lines. For example, 22 lines give upper bound 2, which
-        ' is three slots. The array is trimmed to the real count after the loop.
-        Dim v8size As Double = Math.Ceiling(dbyte / 11)
+        ' Each entry starts on a line of its own, so there are no more entries than lines. The
+        ' array is trimmed to the real count after the loop.
+        Dim v8size As Double = dbyte
         ReDim ibases(8, v8size)
         a = 0
         For Each line In lines
@@ -296,11 +297,12 @@ Public Class Form1
 
         Button4.Visible = False
 
-        ' SelectedIndex is -1 when nothing is selected; the handler then falls back to the first
-        ' base.
+        ' SelectedIndex is -1 when nothing is selected; the handler then shows no base and leaves
+        ' the buttons off.
         slb = BaseListBox1.SelectedIndex
         If slb < 0 Then
-            slb = 0
+            Label1.Text = ""
+            Return
         End If
         Dim infobase As String = Me.ibases(1, slb)
         Dim basinfo As String
@@ -478,6 +480,9 @@ Public Class Form1
 
     Private Sub ListBox1_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles BaseListBox1.DrawItem
         e.DrawBackground()
+        If e.Index < 0 Then
+            Return
+        End If
         Dim myBrush As Brush = Brushes.Black
         Dim sString As String = BaseListBox1.Items(e.Index).ToString
         e.Graphics.DrawString(sString, e.Font, myBrush, e.Bounds, StringFormat.GenericTypographic)

@@ -99,6 +99,9 @@ Public Class Form1Tests
     Public Sub J3_ListsEachBaseWithItsState()
         Assert.Equal({"[OK]  Бухгалтерия", "[LCK]  Locked", "[CDN]  Backup", "[LAN, OK]  Share", "[LAN, LCK]  ShareLocked", "[SRV, OK]  Server", "[ERR]  Missing"}, Rows(Open()))
         Assert.Empty(messages)
+        ' Entries of three lines each: more entries than a twelfth of the lines.
+        File.WriteAllLines(root & "/Roaming/1C/1CEStart/ibases.v8i", {"A", "B", "C"}.SelectMany(Function(name) {"[" & name & "]", "Connect=Srvr=""host"";Ref=""" & name & """;", "ID=" & name}))
+        Assert.Equal({"[SRV, OK]  A", "[SRV, OK]  B", "[SRV, OK]  C"}, Rows(Open()))
     End Sub
 
     <Fact>
@@ -115,6 +118,9 @@ Public Class Form1Tests
         Assert.Equal("Информационная база заблокирована!", form.Label1.Text)
         Assert.Equal(Drawing.Color.DarkRed, form.Label1.ForeColor)
         Assert.True(form.Button4.Visible)
+        ' With nothing selected, no base is shown and no button is on.
+        form.BaseListBox1.SelectedIndex = -1
+        Assert.Equal({"", False, False, False, False}, {form.Label1.Text, form.Button1.Enabled, form.Button2.Enabled, form.Button3.Enabled, form.Button4.Visible})
     End Sub
 
     ''' <summary>Button1 clears the infobase cache (J5), Button2 the configuration cache (J6), Button3 both (J7).</summary>
