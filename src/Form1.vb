@@ -79,6 +79,7 @@ Public Class Form1
 
         If Start Then
             MsgBox("Внимание! На вашем компьютере запущена одна или несколько программ 1С:Предприятие. Приложение будет работать в ограниченном режиме.")
+            Button5.Enabled = False
         End If
 
         'Building an array
@@ -375,30 +376,47 @@ Public Class Form1
 
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         ' Only top-level folders in TEMP whose names match these three patterns are removed. Each
-        ' is cleared of files before the recursive delete.
+        ' is cleared of files before the recursive delete; a folder in use is skipped and reported.
+        Dim inuse As Boolean = False
         Dim tempdir As String = Environ("TEMP")
         Dim strings() As String = Directory.GetDirectories(tempdir, "v8*", SearchOption.TopDirectoryOnly)
         For Each value As String In strings
 
-            ClearAttributes(value)
-            System.IO.Directory.Delete(value, True)
+            Try
+                ClearAttributes(value)
+                System.IO.Directory.Delete(value, True)
+            Catch ex As IOException
+                inuse = True
+            End Try
         Next
 
         Dim strings2() As String = Directory.GetDirectories(tempdir, "1Cv8Backup*", SearchOption.TopDirectoryOnly)
         For Each value As String In strings2
 
-            ClearAttributes(value)
-            System.IO.Directory.Delete(value, True)
+            Try
+                ClearAttributes(value)
+                System.IO.Directory.Delete(value, True)
+            Catch ex As IOException
+                inuse = True
+            End Try
         Next
 
         Dim strings3() As String = Directory.GetDirectories(tempdir, "1Cv8Update*", SearchOption.TopDirectoryOnly)
         For Each value As String In strings3
 
-            ClearAttributes(value)
-            System.IO.Directory.Delete(value, True)
+            Try
+                ClearAttributes(value)
+                System.IO.Directory.Delete(value, True)
+            Catch ex As IOException
+                inuse = True
+            End Try
         Next
 
-        MsgBox("Временные файлы успешно очищены")
+        If inuse Then
+            MsgBox("Ошибка! Часть временных файлов используется и не была удалена")
+        Else
+            MsgBox("Временные файлы успешно очищены")
+        End If
     End Sub
 
     ''' <summary>

@@ -93,6 +93,8 @@ Public Class Form1Tests
             Assert.Equal(Drawing.Color.DimGray, form.Label1.ForeColor)
             Assert.False(form.Button1.Enabled Or form.Button2.Enabled Or form.Button3.Enabled Or form.Button4.Visible)
         Next
+        ' The running client's temporary folders stay.
+        Assert.False(form.Button5.Enabled)
     End Sub
 
     <Fact>
