@@ -86,7 +86,7 @@ Public Class Form1
         Dim line As String
         Dim a, b, c As Integer
         Dim count As Integer = 0
-        Dim aa, im, catalogs, catalog, infobase, inicfg, basinfo, backup As String
+        Dim aa, im, catalogs, catalog, infobase, lockfile, cdnfile, lan As String
         Dim processpath As String
         Dim lines() As String = IO.File.ReadAllLines(v8i_path, System.Text.Encoding.UTF8)
         Dim dbyte As Double = lines.Length
@@ -115,33 +115,33 @@ Public Class Form1
                     ' Without the 1Cv8.1CD data file the entry points nowhere. "ERROR" in columns
                     ' 6 and 7 makes every later check treat the base as missing.
                     If File.Exists(processpath & "\1Cv8.1CD") = False Then
-                        inicfg = "ERROR"
-                        basinfo = "ERROR"
+                        lockfile = "ERROR"
+                        cdnfile = "ERROR"
                     Else
                         If File.Exists(processpath & "\1Cv8.1CL") = True Then
-                            inicfg = "True"
+                            lockfile = "True"
                         Else
-                            inicfg = "False"
+                            lockfile = "False"
                         End If
                         If File.Exists(processpath & "\1Cv8.cdn") = True Then
-                            basinfo = "True"
+                            cdnfile = "True"
                         Else
-                            basinfo = "False"
+                            cdnfile = "False"
                         End If
                         ' Column 8 is True when the base path is a UNC share (starts with \\). The
                         ' list shows it as LAN.
                         If catalog = "\\" Then
-                            backup = "True"
+                            lan = "True"
                         Else
-                            backup = "False"
+                            lan = "False"
                         End If
                     End If
                 Else
                     infobase = "Server"
                     processpath = "none"
-                    inicfg = "SRV"
-                    basinfo = "SRV"
-                    backup = "SRV"
+                    lockfile = "SRV"
+                    cdnfile = "SRV"
+                    lan = "SRV"
                 End If
 
                 Dim dir As String
@@ -166,16 +166,16 @@ Public Class Form1
                     localcache = "False"
                 End If
 
-                'Option = DB name, Connection type, DB path, Folder, Local ChLC Clear, Roaming ChLC Clear, inicfg, basinfo, Backup
+                'Option = DB name, Connection type, DB path, Folder, Local ChLC Clear, Roaming ChLC Clear, lockfile, cdnfile, LAN
                 ibases(0, count) = aa
                 ibases(1, count) = infobase
                 ibases(2, count) = processpath
                 ibases(3, count) = im
                 ibases(4, count) = localcache
                 ibases(5, count) = roamingcache
-                ibases(6, count) = inicfg
-                ibases(7, count) = basinfo
-                ibases(8, count) = backup
+                ibases(6, count) = lockfile
+                ibases(7, count) = cdnfile
+                ibases(8, count) = lan
                 count = count + 1
             End If
             a = a + 1
@@ -252,10 +252,9 @@ Public Class Form1
 
     Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
         Dim processpath As String = Me.ibases(2, slb)
-        Dim inicfg As String = Me.ibases(6, slb)
-        Dim backup As String = Me.ibases(7, slb)
+        Dim lockfile As String = Me.ibases(6, slb)
         Dim sPath As String
-        If inicfg = "True" Then
+        If lockfile = "True" Then
             sPath = processpath & "\1Cv8.1CL"
             If File.Exists(sPath) Then
                 File.Delete(sPath)
@@ -306,48 +305,48 @@ Public Class Form1
             Return
         End If
         Dim infobase As String = Me.ibases(1, slb)
-        Dim basinfo As String
-        Dim pinicfg As String
+        Dim cdnfile As String
+        Dim lockfile As String
         Dim local1cv8clear As String = Me.ibases(4, slb)
         Dim roaming1cv8clear As String = Me.ibases(5, slb)
-        pinicfg = Me.ibases(6, slb)
-        basinfo = Me.ibases(7, slb)
-        Dim backup As String = Me.ibases(8, slb)
+        lockfile = Me.ibases(6, slb)
+        cdnfile = Me.ibases(7, slb)
+        Dim lan As String = Me.ibases(8, slb)
 
         ' The order of these checks matters. Missing and possibly running bases return before
         ' Button4 can be shown, so the unlock button only appears while Start is False.
-        If pinicfg = "ERROR" Then
+        If lockfile = "ERROR" Then
             Label1.Text = "Информационная база не существует!"
             Label1.ForeColor = Drawing.Color.DarkRed
             Return
         End If
 
-        If (pinicfg = "SRV") And Start = True Then
+        If (lockfile = "SRV") And Start = True Then
             Label1.Text = "Серверная ИБ возможно запущена, операции с ней невозможны."
             Label1.ForeColor = Drawing.Color.DimGray
             Return
         End If
 
-        If (pinicfg = "True") And Start = True Then
+        If (lockfile = "True") And Start = True Then
             Label1.Text = "ИБ возможно запущена, операции с ней невозможны."
             Label1.ForeColor = Drawing.Color.DimGray
             Return
         End If
 
-        If (basinfo = "True") And Start = True Then
+        If (cdnfile = "True") And Start = True Then
             Label1.Text = "Выполняется резервное копирование ИБ, операции с ней невозможны."
             Label1.ForeColor = Drawing.Color.DimGray
             Return
         End If
 
-        If (pinicfg = "True") And (Start = False) And (basinfo = "False") And (backup = "False") Then
+        If (lockfile = "True") And (Start = False) And (cdnfile = "False") And (lan = "False") Then
             Label1.Text = "Информационная база заблокирована!"
             Label1.ForeColor = Drawing.Color.DarkRed
             Button4.Visible = True
             Return
         End If
 
-        If (basinfo = "True") And (Start = False) And (backup = "False") Then
+        If (cdnfile = "True") And (Start = False) And (lan = "False") Then
             Label1.Text = "Сбой резервного копирования!"
             Label1.ForeColor = Drawing.Color.DarkRed
             Button4.Visible = True
@@ -426,43 +425,43 @@ Public Class Form1
         BaseListBox1.Items.Clear()
         Dim i As Integer
         Dim ibname As String
-        Dim abname As String
+        Dim infobase As String
         Dim status As String
         Dim error_pic As String
 
-        Dim pinicfg As String
-        Dim basinfo As String
-        Dim backup As String
+        Dim lockfile As String
+        Dim cdnfile As String
+        Dim lan As String
 
         For i = 0 To iii - 1
             ibname = Me.ibases(0, i)
-            abname = Me.ibases(1, i)
+            infobase = Me.ibases(1, i)
 
-            pinicfg = Me.ibases(6, i)
-            basinfo = Me.ibases(7, i)
-            backup = Me.ibases(8, i)
+            lockfile = Me.ibases(6, i)
+            cdnfile = Me.ibases(7, i)
+            lan = Me.ibases(8, i)
 
             ' The first match wins. With Start False, a base holding both a lock file and a .cdn
             ' file shows [CDN].
-            If pinicfg = "ERROR" Then
+            If lockfile = "ERROR" Then
                 error_pic = "[ERR]  "
-            ElseIf (pinicfg = "SRV") And (Start = True) Then
+            ElseIf (lockfile = "SRV") And (Start = True) Then
                 error_pic = "[SRV, RUN]  "
-            ElseIf (pinicfg = "True") And (Start = True) And (backup = "False") Then
+            ElseIf (lockfile = "True") And (Start = True) And (lan = "False") Then
                 error_pic = "[RUN]  "
-            ElseIf (pinicfg = "True") And (Start = True) And (backup = "True") Then
+            ElseIf (lockfile = "True") And (Start = True) And (lan = "True") Then
                 error_pic = "[LAN, RUN]  "
-            ElseIf (basinfo = "True") And (Start = True) Then
+            ElseIf (cdnfile = "True") And (Start = True) Then
                 error_pic = "[RUN]  "
-            ElseIf (pinicfg = "True") And (Start = False) And (basinfo = "False") And (backup = "False") Then
+            ElseIf (lockfile = "True") And (Start = False) And (cdnfile = "False") And (lan = "False") Then
                 error_pic = "[LCK]  "
-            ElseIf (pinicfg = "True") And (Start = False) And (basinfo = "False") And (backup = "True") Then
+            ElseIf (lockfile = "True") And (Start = False) And (cdnfile = "False") And (lan = "True") Then
                 error_pic = "[LAN, LCK]  "
-            ElseIf (basinfo = "True") And (Start = False) Then
+            ElseIf (cdnfile = "True") And (Start = False) Then
                 error_pic = "[CDN]  "
-            ElseIf (abname = "File") And (backup = "False") Then
+            ElseIf (infobase = "File") And (lan = "False") Then
                 error_pic = "[OK]  "
-            ElseIf (abname = "File") And (backup = "True") Then
+            ElseIf (infobase = "File") And (lan = "True") Then
                 error_pic = "[LAN, OK]  "
             Else
                 error_pic = "[SRV, OK]  "
