@@ -16,7 +16,7 @@ Public Class Form1
     ''' <summary>
     ''' Number of filled columns in ibases.
     ''' </summary>
-    Public iii As Integer
+    Public basecount As Integer
     ''' <summary>
     ''' Index of the selected base. The button handlers use it as the ibases column.
     ''' </summary>
@@ -86,7 +86,7 @@ Public Class Form1
         Dim line As String
         Dim a, b, c As Integer
         Dim count As Integer = 0
-        Dim aa, im, catalogs, catalog, infobase, lockfile, cdnfile, lan As String
+        Dim ibname, im, catalogs, catalog, infobase, lockfile, cdnfile, lan As String
         Dim processpath As String
         Dim lines() As String = IO.File.ReadAllLines(v8i_path, System.Text.Encoding.UTF8)
         Dim dbyte As Double = lines.Length
@@ -98,7 +98,7 @@ Public Class Form1
         For Each line In lines
             If Strings.Left(line, 1) = "[" Then '[Сотрудники]
                 c = Len(line)
-                aa = Mid(line, 2, c - 2)
+                ibname = Mid(line, 2, c - 2)
                 b = a + 1
                 im = lines(b) 'Connect="File="C:\temp\Сотрудники"
                 c = Len(im)
@@ -167,7 +167,7 @@ Public Class Form1
                 End If
 
                 'Option = DB name, Connection type, DB path, Folder, Local ChLC Clear, Roaming ChLC Clear, lockfile, cdnfile, LAN
-                ibases(0, count) = aa
+                ibases(0, count) = ibname
                 ibases(1, count) = infobase
                 ibases(2, count) = processpath
                 ibases(3, count) = im
@@ -180,10 +180,10 @@ Public Class Form1
             End If
             a = a + 1
         Next
-        iii = count
+        basecount = count
         ' Preserve can only resize the last dimension, so bases are stored as columns rather than
         ' rows.
-        ReDim Preserve ibases(8, iii - 1)
+        ReDim Preserve ibases(8, basecount - 1)
 
         UpdateListbox()
 
@@ -433,7 +433,7 @@ Public Class Form1
         Dim cdnfile As String
         Dim lan As String
 
-        For i = 0 To iii - 1
+        For i = 0 To basecount - 1
             ibname = Me.ibases(0, i)
             infobase = Me.ibases(1, i)
 
