@@ -89,11 +89,9 @@ Public Class Form1
         Dim ibname, im, catalogs, catalog, infobase, lockfile, cdnfile, lan As String
         Dim processpath As String
         Dim lines() As String = IO.File.ReadAllLines(v8i_path, System.Text.Encoding.UTF8)
-        Dim dbyte As Double = lines.Length
         ' Each entry starts on a line of its own, so there are no more entries than lines. The
         ' array is trimmed to the real count after the loop.
-        Dim v8size As Double = dbyte
-        ReDim ibases(8, v8size)
+        ReDim ibases(8, lines.Length)
         a = 0
         For Each line In lines
             If Strings.Left(line, 1) = "[" Then '[Сотрудники]
