@@ -424,7 +424,6 @@ Public Class Form1
         Dim i As Integer
         Dim ibname As String
         Dim infobase As String
-        Dim status As String
         Dim error_pic As String
 
         Dim lockfile As String
