@@ -101,7 +101,7 @@ Public Class Form1Tests
     Public Sub J3_ListsEachBaseWithItsState()
         Assert.Equal({"[OK]  Бухгалтерия", "[LCK]  Locked", "[CDN]  Backup", "[LAN, OK]  Share", "[LAN, LCK]  ShareLocked", "[SRV, OK]  Server", "[ERR]  Missing"}, Rows(Open()))
         Assert.Empty(messages)
-        ' Entries of three lines each: more entries than a twelfth of the lines.
+        ' Entries of three lines each, shorter than the stand-in's eleven, all fit in the list.
         File.WriteAllLines(root & "/Roaming/1C/1CEStart/ibases.v8i", {"A", "B", "C"}.SelectMany(Function(name) {"[" & name & "]", "Connect=Srvr=""host"";Ref=""" & name & """;", "ID=" & name}))
         Assert.Equal({"[SRV, OK]  A", "[SRV, OK]  B", "[SRV, OK]  C"}, Rows(Open()))
     End Sub
